@@ -216,6 +216,12 @@ Public Class CdllInscribirTaller
         ' returns False, the method ends with False, and the user's choice is left in the ByRef
         ' flags.
         If Valida_Materia_PlanEstudios(DT_MateriaenPlan, clave_materia, carrera_alumno, CShort(plan_alumno), clave_tipo, DT_DatosMatInscrita, DT_kardex, clave_materia_revalidada, fue_revalidada, mostrar_mensaje, actualizar_inscripcion, gpo_ins, gpo_new, eliminar_inscripcion, tlp, presiono_no_eliminar, generacion) Then
+            'Funcion que trae los datos validos del alumno necesarios para la inscripcion a Talleres
+            DS_datosAlumno = C_SQL.Consulta_PlanEstudiosxCarreraxPlanxClaveAlumno_BD(clave_unica, SqlConnection, carrera_alumno, plan_alumno, generacion)
+
+            'Esta funcion regresa las materias que el alumno tiene PRE-INSCRITAS el ciclo y periodo de inscripcion
+            list_mat_preinscritas = Regresa_lMaterias(LMATERIAS.PRE_INSCRITAS, str_ciclo_inscripcion, str_periodo_inscripcion, plan_alumno, carrera_alumno, clave_unica, Nothing, generacion)
+
             'valida el nivel de la materia que quiere inscribir 
             If tipo_ingreso = TINGRESO.INTERCAMBIO OrElse tipo_ingreso = TINGRESO.MOVILIDAD_JALVIVIO Then
             ElseIf Not Valida_Nivel_PreInscripcion(str_ciclo_inscripcion, str_periodo_inscripcion, Me.generacion, CInt(nivel), clave_materia, mostrar_mensaje, CType(area, AREAS), valida_taller_viii, fue_revalidada, cadena_autorizada, clave_materia_revalidada, tlp) Then
@@ -227,14 +233,11 @@ Public Class CdllInscribirTaller
                 Return False
             End If
 
-            'Funcion que trae los datos validos del alumno necesarios para la inscripcion a Talleres
-            DS_datosAlumno = C_SQL.Consulta_PlanEstudiosxCarreraxPlanxClaveAlumno_BD(clave_unica, SqlConnection, carrera_alumno, plan_alumno, generacion)
-
             'Esta funcion regresa las materias que el alumno tiene INSCRITAS el ciclo actual  y periodo actual
-            list_matinscritas = Regresa_lMaterias(LMATERIAS.INSCRITAS, str_ciclo_actual, str_periodo_actual, "", "", clave_unica, Nothing, generacion)
+            list_matinscritas = Regresa_lMaterias(LMATERIAS.INSCRITAS, str_ciclo_actual, str_periodo_actual, plan_alumno, carrera_alumno, clave_unica, Nothing, generacion)
 
             'Esta funcion regresa las materias que el alumno tiene en su historial 
-            list_matrequisito = Regresa_lMaterias(LMATERIAS.REQUISITO, str_ciclo_actual, str_periodo_actual, "", "", clave_unica, Nothing, generacion)
+            list_matrequisito = Regresa_lMaterias(LMATERIAS.REQUISITO, str_ciclo_actual, str_periodo_actual, plan_alumno, carrera_alumno, clave_unica, Nothing, generacion)
 
             'Esta funcion regresa las materias que el alumno tiene revalidadas
             list_matrevalidadas = Regresa_lMaterias(LMATERIAS.REVALIDADAS, str_ciclo_actual, str_periodo_actual, plan_alumno, carrera_alumno, clave_unica, Nothing, generacion)
