@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 Public Class CicloPeriodoTests
 
     Private Shared Function Campo(ByVal inscribir As CdllInscribirTaller, ByVal nombre As String) As String
