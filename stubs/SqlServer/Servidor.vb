@@ -215,7 +215,7 @@ Public Class Servidor
                     Case 0 : Return DBNull.Value
                     Case 1 : Return CLng(lector.ReadByte())
                     Case 2 : Return CLng(lector.ReadInt16())
-                    Case 4 : Return If(tipo = &H6D, CDbl(lector.ReadSingle()), CLng(lector.ReadInt32()))
+                    Case 4 : Return If(tipo = &H6D, CObj(CDbl(lector.ReadSingle())), CObj(CLng(lector.ReadInt32())))
                     Case Else : Return If(tipo = &H6D, CObj(lector.ReadDouble()), CObj(lector.ReadInt64()))
                 End Select
             Case Else
