@@ -110,10 +110,9 @@ Public Class CdllInscribirTaller
 
     Private ULTIMO_NIVEL As New Valida_Ultimo_Nivel.UltimoNivel
     ''' <summary>
-    ''' Built when the object is created, before any constructor body runs, using
-    ''' My.Settings.conexion as it stands at that moment.
+    ''' Built by the full constructor once cadena is in My.Settings.conexion.
     ''' </summary>
-    Private VERIFICAR_CORTE As New Verifica_Corte.CVerificaCorte(My.Settings.conexion.ToString, "015")
+    Private VERIFICAR_CORTE As Verifica_Corte.CVerificaCorte
 
     ''' <summary>
     ''' Leaves every table field and the connection as Nothing. Valida_Materia_Inscribirla needs the
@@ -130,9 +129,8 @@ Public Class CdllInscribirTaller
                     ByVal DT_Materias_Pre_Inscritas1 As DataTable, ByVal DT_Materias_Autorizadas_Revalidadas1 As DataTable, _
                     ByVal DT_Materias_Autorizadas1 As DataTable, ByVal t_ingreso As TINGRESO, ByVal facultad1 As String)
 
-        ' Field initializers, VERIFICAR_CORTE among them, have already run before this body. They
-        ' therefore read My.Settings.conexion before cadena was assigned here.
         My.Settings.ChangeConnectionString = cadena
+        VERIFICAR_CORTE = New Verifica_Corte.CVerificaCorte(My.Settings.conexion.ToString, "015")
         clave_unica = clave_unica1
 
         clave_materia = clave_materia1
@@ -249,7 +247,7 @@ Public Class CdllInscribirTaller
             DT_Requistos_Taller = C_SQL.Consulta_Materias_Requisito_Taller_BD(clave_unica, SqlConnection, carrera_materia, CStr(plan_materia))
 
             ' If any of these failed to load, the method ends with False and shows no message.
-            If DS_datosAlumno IsNot Nothing AndAlso DT_Requistos_Taller IsNot Nothing AndAlso list_matrevalidadas IsNot Nothing AndAlso list_matsiguientes IsNot Nothing AndAlso list_materias IsNot Nothing AndAlso DT_Requistos_Taller IsNot Nothing Then
+            If DS_datosAlumno IsNot Nothing AndAlso DT_Requistos_Taller IsNot Nothing AndAlso list_matrevalidadas IsNot Nothing AndAlso list_matsiguientes IsNot Nothing AndAlso list_materias IsNot Nothing AndAlso list_matrequisito IsNot Nothing Then
                 Dim muestra_boton As Boolean = False
                 Dim solo_una_vez As Boolean = True
                 ' Returns False only after showing its own message, for an approved subject or one
@@ -688,9 +686,11 @@ Public Class CdllInscribirTaller
         list_mat_opta_oblig = New ArrayList
 
         list_matsiguientes = New ArrayList
-        tipo_base = ""
-        nivel_llevada = NIVELES.ENC
         For ind_siguiente = 0 To DS_Siguientes.Tables(0).Rows.Count - 1
+            ' Reset for each row, so a row without its type in table 1 is skipped and not given
+            ' the previous row's type and level.
+            tipo_base = ""
+            nivel_llevada = NIVELES.ENC
             'Busca el tipo de la materia siguiente
             For ind_plan_est = 0 To DS_Siguientes.Tables(1).Rows.Count - 1
                 If CInt(DS_Siguientes.Tables(1).Rows(ind_plan_est)("clave_materia_siguiente")) = CInt(DS_Siguientes.Tables(0).Rows(ind_siguiente)("clave_materia_siguiente")) Then
