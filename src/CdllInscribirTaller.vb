@@ -208,7 +208,7 @@ Public Class CdllInscribirTaller
         modalidad_inscripcion = CType(modalidad_inscripcion1, MODALIDAD)
 
         'Esta funcion regresa las materias del plan de estudios con los niveles que tiene cada materia
-        list_materias = Regresa_lMaterias(LMATERIAS.TODAS, "", "", "", "", clave_unica, DS_DatosInscripcion.Tables(0), generacion)
+        list_materias = Regresa_lMaterias(LMATERIAS.TODAS, "", "", "", "", clave_unica, DS_DatosInscripcion.Tables(TABLAS_INSCRIP.MATERIAS), generacion)
 
         ' May show Yes/No dialogs for a subject that is already enrolled. In that case this
         ' returns False, the method ends with False, and the user's choice is left in the ByRef
@@ -419,7 +419,7 @@ Public Class CdllInscribirTaller
                             If CStr(dt_ciclos.Rows(indice)("periodo")) = "S1" Then
                                 ' S1 covers months 8 to 12 and S2 months 1 to 7. A row whose
                                 ' period does not contain the month is passed over.
-                                If fecha.Month >= 8 AndAlso fecha.Month <= 12 Then
+                                If fecha.Month >= MESES_CICLO_ACTUAL.AGOSTO AndAlso fecha.Month <= MESES_CICLO_MAS_1.DIC Then
                                     str_ciclo_actual = CStr(dt_ciclos.Rows(indice)("clave_ciclo_escolar"))
                                     str_periodo_actual = CStr(dt_ciclos.Rows(indice)("periodo"))
 
@@ -430,7 +430,7 @@ Public Class CdllInscribirTaller
                                     Return True
                                 End If
                             ElseIf CStr(dt_ciclos.Rows(indice)("periodo")) = "S2" Then
-                                If fecha.Month >= 1 AndAlso fecha.Month <= 7 Then
+                                If fecha.Month >= MESES_CICLO_ACTUAL.ENERO AndAlso fecha.Month <= MESES_CICLO_MAS_1.JULIO Then
                                     str_ciclo_actual = CStr(dt_ciclos.Rows(indice)("clave_ciclo_escolar"))
                                     str_periodo_actual = CStr(dt_ciclos.Rows(indice)("periodo"))
 
@@ -1004,10 +1004,10 @@ Inicio:
                 Next
 
                 'El tipo es de materias PCU para materias obligatorias
-                If int_tipo = 1 AndAlso Not rep_sin_examen Then
+                If int_tipo = TIPOMATERIA.OBLIGATORIA AndAlso Not rep_sin_examen Then
                     Return EDOMATERIA.NOB
                     'El tipo es de materias PCU para materias optativas
-                ElseIf int_tipo = 2 AndAlso Not rep_sin_examen Then
+                ElseIf int_tipo = TIPOMATERIA.OPTATIVA AndAlso Not rep_sin_examen Then
                     Return EDOMATERIA.NOP
                 End If
             End If
@@ -1027,11 +1027,11 @@ Inicio:
         ' than NOC is returned.
         While int_i < DT_kardex.Rows.Count AndAlso str_clave = DT_kardex.Rows(int_i)("clave_materia")
             If CChar(DT_kardex.Rows(int_i)("estado_materia")) = "A" Then
-                If CShort(DT_kardex.Rows(int_i)("numero_oportunidad")) = 1 AndAlso (CShort(DT_kardex.Rows(int_i)("clave_tipo_examen")) = 1 OrElse CShort(DT_kardex.Rows(int_i)("clave_tipo_examen")) = 2 OrElse CShort(DT_kardex.Rows(int_i)("clave_tipo_examen")) = 3) Then
+                If CShort(DT_kardex.Rows(int_i)("numero_oportunidad")) = 1 AndAlso (CShort(DT_kardex.Rows(int_i)("clave_tipo_examen")) = TIPOEXAMEN.ORDINARIO OrElse CShort(DT_kardex.Rows(int_i)("clave_tipo_examen")) = TIPOEXAMEN.REGU OrElse CShort(DT_kardex.Rows(int_i)("clave_tipo_examen")) = TIPOEXAMEN.TITULO) Then
                     ciclo = CStr(DT_kardex.Rows(int_i)("clave_ciclo_escolar"))
                     periodo = CStr(DT_kardex.Rows(int_i)("periodo"))
                     Return EDOMATERIA.AP1
-                ElseIf CShort(DT_kardex.Rows(int_i)("numero_oportunidad")) = 2 AndAlso (CShort(DT_kardex.Rows(int_i)("clave_tipo_examen")) = 1 OrElse CShort(DT_kardex.Rows(int_i)("clave_tipo_examen")) = 2 OrElse CShort(DT_kardex.Rows(int_i)("clave_tipo_examen")) = 3) Then
+                ElseIf CShort(DT_kardex.Rows(int_i)("numero_oportunidad")) = 2 AndAlso (CShort(DT_kardex.Rows(int_i)("clave_tipo_examen")) = TIPOEXAMEN.ORDINARIO OrElse CShort(DT_kardex.Rows(int_i)("clave_tipo_examen")) = TIPOEXAMEN.REGU OrElse CShort(DT_kardex.Rows(int_i)("clave_tipo_examen")) = TIPOEXAMEN.TITULO) Then
                     ciclo = CStr(DT_kardex.Rows(int_i)("clave_ciclo_escolar"))
                     periodo = CStr(DT_kardex.Rows(int_i)("periodo"))
                     Return EDOMATERIA.AP2
@@ -1352,12 +1352,12 @@ Inicio:
         Dim lista_de_errores As New List(Of String)
         ' Taller X is the first level-10 subject of the plan and social service the first level-9
         ' subject. Each key is "-1" when its level is missing.
-        clave_tallerx = Busca_Clave_MateriaxNivel(10)
-        clave_s_social = Busca_Clave_MateriaxNivel(9)
+        clave_tallerx = Busca_Clave_MateriaxNivel(NIVELES.X)
+        clave_s_social = Busca_Clave_MateriaxNivel(NIVELES.IX)
 
         Dim num_materias_obligatorias_aprobadas_antes_ss As String = Regresa_Numero_Materias_ObligatoriasxAprobadas_Antes_SScocial(clave_tallerx, clave_s_social)
         Dim num_materias_obligatorias_plan_antes_ss As String = Regresa_Numero_Materias_ObligatoriasxPlanEstudio_Antes_SScocial(clave_tallerx, clave_s_social)
-        If nivel_corresponde = 9 Then
+        If nivel_corresponde = NIVELES.IX Then
             If Verifica_Creditos_Completos(lista_de_errores, clave_tallerx, clave_s_social) Then
                 Return True
             Else
@@ -1373,7 +1373,7 @@ Inicio:
             End If
         End If
 
-        If nivel_corresponde > 7 Then
+        If nivel_corresponde > NIVELES.VII Then
             If Verifica_Promedio(8) Then
                 Select Case Verifica_Materias_Num_Pre_Inscritas(3, clave_tallerx, clave_s_social, num_materias_obligatorias_aprobadas_antes_ss, num_materias_obligatorias_plan_antes_ss)
                     Case EDO_MSG_ERROR.CORRECTO
@@ -1756,7 +1756,7 @@ Inicio:
         Dim num_materias As Int16 = 0
         If DS_datosAlumno.Tables(1) IsNot Nothing AndAlso DS_datosAlumno.Tables(1).Rows.Count > 0 Then
             For indice As Int16 = 0 To DS_datosAlumno.Tables(1).Rows.Count - 1
-                If DS_datosAlumno.Tables(1).Rows(indice)("clave_materia") <> clave_tallerx AndAlso DS_datosAlumno.Tables(1).Rows(indice)("clave_materia") <> clave_s_social AndAlso DS_datosAlumno.Tables(1).Rows(indice)("clave_tipo") = 1 Then
+                If DS_datosAlumno.Tables(1).Rows(indice)("clave_materia") <> clave_tallerx AndAlso DS_datosAlumno.Tables(1).Rows(indice)("clave_materia") <> clave_s_social AndAlso DS_datosAlumno.Tables(1).Rows(indice)("clave_tipo") = TIPOMATERIA.OBLIGATORIA Then
                     num_materias += 1
                 End If
             Next
@@ -1942,18 +1942,18 @@ Inicio:
     End Function
 
     ''' <summary>
-    ''' A two-step lookup in DS_DatosInscripcion.Tables(1). It finds the row for clave_materia, then
+    ''' A two-step lookup in DS_DatosInscripcion.Tables(TABLAS_INSCRIP.MATREVAL). It finds the row for clave_materia, then
     ''' requires that row's clave_materia_revalidada to appear as a clave_materia in the same table.
     ''' That second key is the one returned.
     ''' </summary>
     Private Function Busca_Materia_Revalidada(ByVal clave_materia As String, ByRef clave_materia_revalidada As String) As Boolean
-        If Not DS_DatosInscripcion Is Nothing AndAlso Not DS_DatosInscripcion.Tables(1) Is Nothing Then
-            For indice As Int16 = 0 To DS_DatosInscripcion.Tables(1).Rows.Count - 1
-                If DS_DatosInscripcion.Tables(1).Rows(indice)("clave_materia") = clave_materia Then
+        If Not DS_DatosInscripcion Is Nothing AndAlso Not DS_DatosInscripcion.Tables(TABLAS_INSCRIP.MATREVAL) Is Nothing Then
+            For indice As Int16 = 0 To DS_DatosInscripcion.Tables(TABLAS_INSCRIP.MATREVAL).Rows.Count - 1
+                If DS_DatosInscripcion.Tables(TABLAS_INSCRIP.MATREVAL).Rows(indice)("clave_materia") = clave_materia Then
                     'busca si tiene su clave_materia_revalidada lo revalida
-                    For indice_2 As Int16 = 0 To DS_DatosInscripcion.Tables(1).Rows.Count - 1
-                        If DS_DatosInscripcion.Tables(1).Rows(indice_2)("clave_materia") = DS_DatosInscripcion.Tables(1).Rows(indice)("clave_materia_revalidada") Then
-                            clave_materia_revalidada = CStr(DS_DatosInscripcion.Tables(1).Rows(indice_2)("clave_materia"))
+                    For indice_2 As Int16 = 0 To DS_DatosInscripcion.Tables(TABLAS_INSCRIP.MATREVAL).Rows.Count - 1
+                        If DS_DatosInscripcion.Tables(TABLAS_INSCRIP.MATREVAL).Rows(indice_2)("clave_materia") = DS_DatosInscripcion.Tables(TABLAS_INSCRIP.MATREVAL).Rows(indice)("clave_materia_revalidada") Then
+                            clave_materia_revalidada = CStr(DS_DatosInscripcion.Tables(TABLAS_INSCRIP.MATREVAL).Rows(indice_2)("clave_materia"))
                             Return True
                         End If
                     Next
@@ -2025,7 +2025,7 @@ Inicio:
                     ' underscore is at 4, so the cut starts at 9 and runs 12 - 9 = 3 characters,
                     ' giving "777". The group part must be exactly 3 characters long, or the wrong
                     ' text is taken.
-                    If (System.Windows.Forms.MessageBox.Show("Ya Tiene Inscrita la Materia en el grupo " & vbNewLine & vbNewLine & "PROFESOR: " & DT_DatosMatInscrita.Rows(0)("profesor") & vbNewLine & vbNewLine & vbNewLine & "¿ Desea Inscribirla en este nuevo Grupo ?" & vbNewLine & vbNewLine & "PROFESOR : " & Regresa_Nombre_Profesor(gpo_new.Substring(gpo_new.IndexOf("_"c, 0) + 1 + 3 + 1, gpo_new.LastIndexOf("_") - (gpo_new.IndexOf("_"c, 0) + 1 + 3 + 1)), DS_DatosInscripcion.Tables(3)), "AVISO", System.Windows.Forms.MessageBoxButtons.YesNo, MessageBoxIcon.Question) = System.Windows.Forms.DialogResult.Yes) Then
+                    If (System.Windows.Forms.MessageBox.Show("Ya Tiene Inscrita la Materia en el grupo " & vbNewLine & vbNewLine & "PROFESOR: " & DT_DatosMatInscrita.Rows(0)("profesor") & vbNewLine & vbNewLine & vbNewLine & "¿ Desea Inscribirla en este nuevo Grupo ?" & vbNewLine & vbNewLine & "PROFESOR : " & Regresa_Nombre_Profesor(gpo_new.Substring(gpo_new.IndexOf("_"c, 0) + 1 + 3 + 1, gpo_new.LastIndexOf("_") - (gpo_new.IndexOf("_"c, 0) + 1 + 3 + 1)), DS_DatosInscripcion.Tables(TABLAS_INSCRIP.PROFES)), "AVISO", System.Windows.Forms.MessageBoxButtons.YesNo, MessageBoxIcon.Question) = System.Windows.Forms.DialogResult.Yes) Then
                         actualizar_inscripcion = True
                     Else
                         presiono_no_eliminar = True
