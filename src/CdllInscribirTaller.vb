@@ -194,11 +194,6 @@ Public Class CdllInscribirTaller
 
         Dim clave_materia_revalidada As String = ""
 
-        ' True --> Si esta la materia
-        ' La variable NO_ESTA --> No esta la materia
-        ' False y SE_REVALIDA --> La materia se Revalido
-        Dim esta_materia_plan As MATERIA_PLAN = MATERIA_PLAN.NO_ESTA
-
         Dim valida_taller_viii As Boolean = True
 
         Dim fue_revalidada As Boolean = False
@@ -703,7 +698,7 @@ Public Class CdllInscribirTaller
                 'Hay que buscar en el plan de estudios el nivel en el que esta la materia o el ultimo que es el mas probable
                 'llevada es la misma que sigue en el plan de estudios
                 If CInt(DS_datosAlumno.Tables(1).Rows(ind_plan_est)("clave_materia")) = CInt(DS_Siguientes.Tables(0).Rows(ind_siguiente)("clave_materia")) Then
-                    nivel_llevada = CStr(DS_datosAlumno.Tables(1).Rows(ind_plan_est)("nivel"))
+                    nivel_llevada = CInt(DS_datosAlumno.Tables(1).Rows(ind_plan_est)("nivel"))
                     Exit For
                 End If
             Next
@@ -736,7 +731,7 @@ Public Class CdllInscribirTaller
         If Not list_materias Is Nothing Then
             For Each materia As MATERIAS In list_materias
                 If materia.clave_materia = clave_materia Then
-                    Return CType(materia.area, AREAS)
+                    Return materia.area
                 End If
             Next
         Else
@@ -754,7 +749,7 @@ Public Class CdllInscribirTaller
                                             ByRef mostrar_mensaje As Boolean, ByVal clave_materia_revalidada As String, ByVal fue_revalidada As Boolean, ByVal tlp As TableLayoutPanel) As Boolean
 
         Dim edo_materia As EDOMATERIA
-        If (fue_revalidada = True) Then
+        If fue_revalidada Then
             edo_materia = Regresa_Edo_Materia(clave_materia_revalidada, dt_kardex, list_matinscritas, clave_tipo, list_matrevalidadas, list_mat_preinscritas, str_ciclo_actual, str_periodo_actual)
         Else
             edo_materia = Regresa_Edo_Materia(clave_materia, dt_kardex, list_matinscritas, clave_tipo, list_matrevalidadas, list_mat_preinscritas, str_ciclo_actual, str_periodo_actual)
@@ -814,10 +809,6 @@ Public Class CdllInscribirTaller
             End If
 
         End If
-
-        Dim se_encuentra_rep_sin_examen As Boolean = False
-        Dim se_encuentra_rep_con_examen As Boolean = False
-        Dim se_encuentra_regu_con_examen As Boolean = False
 
         If edo_materia = EDOMATERIA.AP1 OrElse edo_materia = EDOMATERIA.AP2 OrElse edo_materia = EDOMATERIA.AP3 Then
             list_matrequisito = Modifica_lista_mat_requisito(clave_materia)
@@ -892,7 +883,6 @@ Inicio:
                 End If
             Next
         Catch ex As Exception
-            Dim texto As String = ex.ToString
         End Try
 
         Return list_matrequisito
@@ -919,7 +909,6 @@ Inicio:
     ''' </summary>
     Private Function Regresa_Edo_Materia(ByVal str_clave As String, ByVal DT_Kardex As DataTable, ByVal list_matinscritas As ArrayList, ByVal int_tipo As Int16, ByVal list_matrevalidadas As ArrayList, ByVal list_mat_preinscritas As ArrayList, ByVal ciclo As String, ByVal periodo As String) As EDOMATERIA
 
-        Dim int_i As Int16 = 0
         Dim edo As EDOMATERIA = EDOMATERIA.PCU
         Dim rep_sin_examen As Boolean = False
         Dim cicl As String = ""
@@ -1324,7 +1313,7 @@ Inicio:
                 esta_autorizada = Esta_Materia_Autorizada(clave_materia, cadena_autorizada)
             End If
 
-            If fue_revalidada = False Then
+            If Not fue_revalidada Then
                 If Not esta_autorizada Then
                     MessageBox.Show("NO es posible inscribir la Materia: " & Busca_Nombre_Materia(materia) & vbNewLine & vbNewLine & "porque solamente puede llevar materias hasta el NIVEL: " & nivel_corresponde.ToString, "ERROR", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                     mostrar = False
@@ -1578,7 +1567,7 @@ Inicio:
         For Each materia_ As MATERIAS In list_materias
             If materia_.clave_materia = clave_materia Then
                 creditos = materia_.creditos
-                Return CInt(materia_.tipo_materia)
+                Return materia_.tipo_materia
             End If
         Next
         Return 0
@@ -1968,10 +1957,8 @@ Inicio:
     ''' Any approved row counts, whatever the opportunity or exam type.
     ''' </summary>
     Private Function Esta_Pasada_Materia_Kardex(ByVal clave_materia As String, ByVal DT_Kardex As DataTable) As Boolean
-        Dim clave_materia_ As String = ""
         If Not DT_Kardex Is Nothing Then
             For indice As Int16 = 0 To DT_Kardex.Rows.Count - 1
-                clave_materia_ = DT_Kardex.Rows(indice)("clave_materia")
                 If DT_Kardex.Rows(indice)("clave_materia") = clave_materia AndAlso CStr(DT_Kardex.Rows(indice)("estado_materia")) = "A" Then
                     Return True
                 End If
@@ -2013,7 +2000,7 @@ Inicio:
                 ' actualizar_inscripcion and presiono_no_eliminar tell the caller which action was
                 ' chosen.
                 If gpo_new = gpo_ins Then
-                    If (System.Windows.Forms.MessageBox.Show("Tiene la Materia inscrita en este grupo " & vbNewLine & vbNewLine & "PROFESOR: " & DT_DatosMatInscrita.Rows(0)("profesor") & vbNewLine & vbNewLine & vbNewLine & "¿ Desea Eliminarla ?", "AVISO", System.Windows.Forms.MessageBoxButtons.YesNo, MessageBoxIcon.Question) = System.Windows.Forms.DialogResult.Yes) Then
+                    If MessageBox.Show("Tiene la Materia inscrita en este grupo " & vbNewLine & vbNewLine & "PROFESOR: " & DT_DatosMatInscrita.Rows(0)("profesor") & vbNewLine & vbNewLine & vbNewLine & "¿ Desea Eliminarla ?", "AVISO", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
                         eliminar_inscripcion = True
                     Else
                         presiono_no_eliminar = True
@@ -2025,7 +2012,7 @@ Inicio:
                     ' underscore is at 4, so the cut starts at 9 and runs 12 - 9 = 3 characters,
                     ' giving "777". The group part must be exactly 3 characters long, or the wrong
                     ' text is taken.
-                    If (System.Windows.Forms.MessageBox.Show("Ya Tiene Inscrita la Materia en el grupo " & vbNewLine & vbNewLine & "PROFESOR: " & DT_DatosMatInscrita.Rows(0)("profesor") & vbNewLine & vbNewLine & vbNewLine & "¿ Desea Inscribirla en este nuevo Grupo ?" & vbNewLine & vbNewLine & "PROFESOR : " & Regresa_Nombre_Profesor(gpo_new.Substring(gpo_new.IndexOf("_"c, 0) + 1 + 3 + 1, gpo_new.LastIndexOf("_") - (gpo_new.IndexOf("_"c, 0) + 1 + 3 + 1)), DS_DatosInscripcion.Tables(TABLAS_INSCRIP.PROFES)), "AVISO", System.Windows.Forms.MessageBoxButtons.YesNo, MessageBoxIcon.Question) = System.Windows.Forms.DialogResult.Yes) Then
+                    If MessageBox.Show("Ya Tiene Inscrita la Materia en el grupo " & vbNewLine & vbNewLine & "PROFESOR: " & DT_DatosMatInscrita.Rows(0)("profesor") & vbNewLine & vbNewLine & vbNewLine & "¿ Desea Inscribirla en este nuevo Grupo ?" & vbNewLine & vbNewLine & "PROFESOR : " & Regresa_Nombre_Profesor(gpo_new.Substring(gpo_new.IndexOf("_"c, 0) + 1 + 3 + 1, gpo_new.LastIndexOf("_") - (gpo_new.IndexOf("_"c, 0) + 1 + 3 + 1)), DS_DatosInscripcion.Tables(TABLAS_INSCRIP.PROFES)), "AVISO", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
                         actualizar_inscripcion = True
                     Else
                         presiono_no_eliminar = True
@@ -2098,8 +2085,6 @@ Inicio:
     ''' unchanged and False is returned.
     ''' </summary>
     Private Function Esta_Materia_Autorizada(ByVal clave_materia As String, ByRef cadena_autorizada As String) As Boolean
-        Dim clave_materia_ As String = ""
-
         If Not DT_Materias_Autorizadas_Revalidadas Is Nothing AndAlso DT_Materias_Autorizadas_Revalidadas.Rows.Count > 0 Then
             For indice As Int16 = 0 To DT_Materias_Autorizadas_Revalidadas.Rows.Count - 1
                 If CStr(DT_Materias_Autorizadas_Revalidadas.Rows(indice)("clave_materia_inscribir")) = clave_materia Then
