@@ -130,7 +130,7 @@ Public Class CdllInscribirTaller
                     ByVal DT_Materias_Autorizadas1 As DataTable, ByVal t_ingreso As TINGRESO, ByVal facultad1 As String)
 
         My.Settings.ChangeConnectionString = cadena
-        VERIFICAR_CORTE = New Verifica_Corte.CVerificaCorte(My.Settings.conexion.ToString, "015")
+        VERIFICAR_CORTE = New Verifica_Corte.CVerificaCorte(My.Settings.conexion, "015")
         clave_unica = clave_unica1
 
         clave_materia = clave_materia1
@@ -1297,7 +1297,7 @@ Inicio:
 
             Dim ERROR_INSCRIBIR As String = ""
             ' A False from the external check refuses the subject with no message shown here.
-            If ULTIMO_NIVEL.Es_Ultimo_Nivel(CShort(nivel_materia), carrera_alumno, clave_materia_validar, clave_unica, CShort(plan_alumno), str_ciclo_inscripcion, str_periodo_inscripcion, Valida_Ultimo_Nivel.UltimoNivel.PROCESO_FINAL_REALIZAR.INSCRIPCION, es_ultimo_nivel, "015", My.Settings.conexion.ToString, False, ERROR_INSCRIBIR, CShort(generacion)) = False Then
+            If ULTIMO_NIVEL.Es_Ultimo_Nivel(CShort(nivel_materia), carrera_alumno, clave_materia_validar, clave_unica, CShort(plan_alumno), str_ciclo_inscripcion, str_periodo_inscripcion, Valida_Ultimo_Nivel.UltimoNivel.PROCESO_FINAL_REALIZAR.INSCRIPCION, es_ultimo_nivel, "015", My.Settings.conexion, False, ERROR_INSCRIBIR, CShort(generacion)) = False Then
                 Return False
             Else
                 Return True
@@ -2158,7 +2158,7 @@ Inicio:
     End Function
 
     Public Structure MAT_FALTANTES
-        'Probablemente la clave de la materia
+        'Clave de la materia faltante
         Friend mfaltante As Integer
         Friend nivel As NIVELES
         Friend edo_materia As EDOMATERIA
