@@ -1931,9 +1931,9 @@ Inicio:
     End Function
 
     ''' <summary>
-    ''' A two-step lookup in DS_DatosInscripcion.Tables(TABLAS_INSCRIP.MATREVAL). It finds the row for clave_materia, then
-    ''' requires that row's clave_materia_revalidada to appear as a clave_materia in the same table.
-    ''' That second key is the one returned.
+    ''' A two-step lookup in DS_DatosInscripcion.Tables(TABLAS_INSCRIP.MATREVAL). It finds the row
+    ''' for clave_materia, then requires that row's clave_materia_revalidada to appear as a
+    ''' clave_materia in the same table. That second key is the one returned.
     ''' </summary>
     Private Function Busca_Materia_Revalidada(ByVal clave_materia As String, ByRef clave_materia_revalidada As String) As Boolean
         If Not DS_DatosInscripcion Is Nothing AndAlso Not DS_DatosInscripcion.Tables(TABLAS_INSCRIP.MATREVAL) Is Nothing Then
